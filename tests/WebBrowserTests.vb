@@ -1,0 +1,106 @@
+' One class, so xunit runs these one at a time on the Windows Forms message loop.
+Public Class WebBrowserTests
+    Private ReadOnly Control As New System.Windows.Forms.WebBrowser
+    Private ReadOnly Browser As New Security.WebBrowser(Control)
+
+    Private Shared Function PageUrl(ByVal name As String) As String
+        Return New Uri(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "pages", name)).AbsoluteUri
+    End Function
+
+    Private Function Open(ByVal name As String) As String
+        Return Browser.WebBrowserPostData(PageUrl(name), "user=u1")
+    End Function
+
+    <Fact>
+    Public Sub SleepWaitsTheSecondsGiven()
+        Dim watch = Diagnostics.Stopwatch.StartNew()
+        Browser.Sleep(1)
+        Assert.True(watch.ElapsedMilliseconds >= 1000)
+    End Sub
+
+    <Fact>
+    Public Sub IsLoadcomSuccessIsFalseWhenNothingLoadsInTime()
+        Dim watch = Diagnostics.Stopwatch.StartNew()
+        Assert.False(Browser.IsLoadcomSuccess(1))
+        Assert.True(watch.ElapsedMilliseconds >= 1000)
+    End Sub
+
+    <Fact>
+    Public Sub GetVerificationImageLoadsAnImageAndKeepsTheOldOneOnFailure()
+        Dim free As New Sockets.TcpListener(IPAddress.Loopback, 0)
+        free.Start()
+        Dim port = CType(free.LocalEndpoint, IPEndPoint).Port
+        free.Stop()
+        Dim png As New MemoryStream
+        Using image As New Bitmap(3, 2)
+            image.Save(png, Imaging.ImageFormat.Png)
+        End Using
+        Dim listener As New HttpListener
+        listener.Prefixes.Add("http://127.0.0.1:" & port & "/")
+        listener.Start()
+        Task.Run(Sub()
+                     For i = 1 To 2
+                         Dim context = listener.GetContext()
+                         Dim data = If(context.Request.Url.AbsolutePath = "/code.png", png.ToArray(), System.Text.Encoding.ASCII.GetBytes("no image"))
+                         context.Response.OutputStream.Write(data, 0, data.Length)
+                         context.Response.Close()
+                     Next
+                 End Sub)
+        Dim box As New PictureBox
+        Assert.True(Browser.GetVerificationImage(box, "127.0.0.1:" & port & "/code.png"))
+        Assert.Equal(New Size(3, 2), box.Image.Size)
+        Dim before = box.Image
+        Assert.False(Browser.GetVerificationImage(box, "http://127.0.0.1:" & port & "/page"))
+        Assert.Same(before, box.Image)
+        listener.Stop()
+    End Sub
+
+    <Fact>
+    Public Sub WebBrowserPostDataReturnsTheBodyOnceComplete()
+        Assert.Contains("<span class=""Msg"">Hello</span>", Open("page1.html"))
+        Assert.True(Browser.IsLoadcomSuccess(1))
+    End Sub
+
+    <Fact>
+    Public Sub ClickEmenentFollowsTheLinkFoundByAttribute()
+        Open("page1.html")
+        Browser.ClickEmenent("a", "id=NEXT")
+        Assert.EndsWith("/page2.html", Control.Url.AbsoluteUri)
+    End Sub
+
+    <Fact>
+    Public Sub ClickEmenent2FollowsTheLinkFoundByText()
+        Open("page1.html")
+        Browser.ClickEmenent2("a", "NEXT PAGE")
+        Assert.EndsWith("/page2.html", Control.Url.AbsoluteUri)
+    End Sub
+
+    <Fact>
+    Public Sub ClickEmenentSearchesTheDocumentItIsGiven()
+        Dim other As New System.Windows.Forms.WebBrowser
+        Call New Security.WebBrowser(other).WebBrowserPostData(PageUrl("page1.html"), "")
+        Open("page2.html")
+        Browser.ClickEmenent("a", "id=next", other.Document)
+        Assert.EndsWith("/page2.html", other.Url.AbsoluteUri)
+    End Sub
+
+    <Fact>
+    Public Sub FindersByTextReturnTheMatchingElement()
+        Open("page1.html")
+        Assert.Equal("Hello", Browser.GetElement2("span", "msg").InnerText)
+        Assert.Equal("page2.html", Browser.GetAttributesValue2("a", "NEXT PAGE", "href"))
+        Assert.Equal("Hello", Browser.GetElementInnerText2("span", "Msg"))
+    End Sub
+
+    <Fact>
+    Public Sub FindersByAttributeReturnTheMatchingElement()
+        Open("page1.html")
+        Assert.Equal("Hello", Browser.GetElementInnerText("span", "class=MSG"))
+    End Sub
+
+    <Fact>
+    Public Sub FindersByAttributeGiveNothingWhenNoneMatches()
+        Open("page1.html")
+        Assert.Null(Browser.GetElementInnerText("input", "name=none"))
+    End Sub
+End Class

@@ -58,7 +58,7 @@ Public Class WebBrowser
         For Each hi As HtmlElement In bluList
             AttributesName = Attributesgl.Split("=")(0)
             AttributesValue = Attributesgl.Split("=")(1)
-            If Not IsNothing(hi) AndAlso Not IsNothing(hi.GetAttribute(AttributesName)) AndAlso hi.GetAttribute(AttributesName).ToLower <> AttributesValue.ToLower Then
+            If Not IsNothing(hi) AndAlso Not IsNothing(hi.GetAttribute(AttributesName)) AndAlso hi.GetAttribute(AttributesName).ToLower = AttributesValue.ToLower Then
                 Return hi
             End If
         Next
@@ -85,7 +85,7 @@ Public Class WebBrowser
         For Each hi As HtmlElement In bluList
             default_name = Attributesgl.Split("=")(0)
             Value = Attributesgl.Split("=")(1)
-            If Not IsNothing(hi) AndAlso Not IsNothing(hi.GetAttribute(AttributesName)) AndAlso Not IsNothing(hi.GetAttribute(default_name)) AndAlso hi.GetAttribute(default_name).ToLower <> Value.ToLower Then
+            If Not IsNothing(hi) AndAlso Not IsNothing(hi.GetAttribute(AttributesName)) AndAlso Not IsNothing(hi.GetAttribute(default_name)) AndAlso hi.GetAttribute(default_name).ToLower = Value.ToLower Then
                 Return hi.GetAttribute(AttributesName)
             End If
         Next
@@ -170,7 +170,7 @@ loadburi:
         For Each hi As HtmlElement In bluList
             AttributesName = Attributesgl.Split("=")(0)
             AttributesValue = Attributesgl.Split("=")(1)
-            If Not IsNothing(hi) AndAlso Not IsNothing(hi.GetAttribute(Attributesgl)) AndAlso Not IsNothing(hi.GetAttribute(AttributesName)) AndAlso hi.GetAttribute(AttributesName).ToLower <> AttributesValue.ToLower Then
+            If Not IsNothing(hi) AndAlso Not IsNothing(hi.GetAttribute(Attributesgl)) AndAlso Not IsNothing(hi.GetAttribute(AttributesName)) AndAlso hi.GetAttribute(AttributesName).ToLower = AttributesValue.ToLower Then
                 Dim bluelement As HtmlElement = hi
                 Dim bs As mshtml.HTMLBody = Me.VWebbrowser.Document.Body.DomElement
                 Dim rang As mshtml.IHTMLControlRange = bs.createControlRange

@@ -95,12 +95,16 @@ Public Class WebBrowserTests
     <Fact>
     Public Sub FindersByAttributeReturnTheMatchingElement()
         Open("page1.html")
+        Assert.Equal("p1", Browser.GetElement("input", "name=PWD").GetAttribute("value"))
+        Assert.Equal("p1", Browser.GetAttributesValue("input", "name=PWD", "value"))
         Assert.Equal("Hello", Browser.GetElementInnerText("span", "class=MSG"))
     End Sub
 
     <Fact>
     Public Sub FindersByAttributeGiveNothingWhenNoneMatches()
         Open("page1.html")
+        Assert.Null(Browser.GetElement("input", "name=none"))
+        Assert.Null(Browser.GetAttributesValue("input", "name=none", "value"))
         Assert.Null(Browser.GetElementInnerText("input", "name=none"))
     End Sub
 End Class

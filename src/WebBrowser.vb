@@ -70,7 +70,7 @@ Public Class WebBrowser
         Dim bluList As HtmlElementCollection = sdocument.Body.GetElementsByTagName(Tagnmae)
         For Each hi As HtmlElement In bluList
             If Not IsNothing(hi) Then
-                If hi.OuterHtml.ToLower.IndexOf(Attributesgl) > -1 Then
+                If hi.OuterHtml.ToLower.IndexOf(Attributesgl.ToLower) > -1 Then
                     Return hi
                 End If
             End If
@@ -190,11 +190,13 @@ loadburi:
         Dim ms As IO.MemoryStream
         Dim default_image As String = Trim(ImageURL)
         Try
-            If Not default_image.ToLower.StartsWith("http://") Then
+            If Not default_image.ToLower.StartsWith("http://") AndAlso Not default_image.ToLower.StartsWith("https://") Then
                 default_image = "http://" & default_image
             End If
-            Dim wc As New System.Net.WebClient
-            Dim buf() As Byte = wc.DownloadData(default_image)
+            Dim buf() As Byte
+            Using wc As New System.Net.WebClient
+                buf = wc.DownloadData(default_image)
+            End Using
             ms = New IO.MemoryStream(buf)
             ' Image.FromStream needs its stream to stay open for the life of the image, so ms is
             ' not disposed.
@@ -241,7 +243,7 @@ loadburi:
     End Function
     Public Function GetFramsDocument(ByVal doc As HtmlDocument, ByVal frams_index As Integer) As mshtml.HTMLDocument
 
-        Dim domdoc As mshtml.HTMLDocument = CType(VWebbrowser.Document.DomDocument, mshtml.HTMLDocument)
+        Dim domdoc As mshtml.HTMLDocument = CType(doc.DomDocument, mshtml.HTMLDocument)
 
         Dim frams_Collection As mshtml.FramesCollection = domdoc.frames
 

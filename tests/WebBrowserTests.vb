@@ -53,6 +53,33 @@ Public Class WebBrowserTests
         Assert.False(Browser.GetVerificationImage(box, "http://127.0.0.1:" & port & "/page"))
         Assert.Same(before, box.Image)
         listener.Stop()
+        Dim secure As New Sockets.TcpListener(IPAddress.Loopback, 0)
+        secure.Start()
+        ' A self-signed certificate for the secure address, made with Mono's own X509 builder.
+        Dim key As New RSACryptoServiceProvider(2048)
+        Dim builder As New Mono.Security.X509.X509CertificateBuilder(3) With {.SerialNumber = {1}, .IssuerName = "CN=127.0.0.1", .SubjectName = "CN=127.0.0.1", .NotBefore = Date.Now.AddDays(-1), .NotAfter = Date.Now.AddDays(1), .SubjectPublicKey = key, .Hash = "SHA256"}
+        Dim pfx As New Mono.Security.X509.PKCS12 With {.Password = "test"}
+        pfx.AddCertificate(New Mono.Security.X509.X509Certificate(builder.Sign(key)))
+        pfx.AddPkcs8ShroudedKeyBag(key)
+        Dim certificate As New X509Certificate2(pfx.GetBytes(), "test")
+        Task.Run(Sub()
+                     Using client = secure.AcceptTcpClient(), tls As New SslStream(client.GetStream())
+                         tls.AuthenticateAsServer(certificate)
+                         Dim reader As New StreamReader(tls)
+                         Do While reader.ReadLine() <> ""
+                         Loop
+                         Dim head = System.Text.Encoding.ASCII.GetBytes("HTTP/1.1 200 OK" & vbCrLf & "Content-Length: " & png.Length & vbCrLf & "Connection: close" & vbCrLf & vbCrLf)
+                         tls.Write(head, 0, head.Length)
+                         tls.Write(png.ToArray(), 0, CInt(png.Length))
+                     End Using
+                 End Sub)
+        ServicePointManager.ServerCertificateValidationCallback = Function(sender, cert, chain, errors) True
+        Try
+            Assert.True(Browser.GetVerificationImage(box, "https://127.0.0.1:" & CType(secure.LocalEndpoint, IPEndPoint).Port & "/code.png"))
+        Finally
+            ServicePointManager.ServerCertificateValidationCallback = Nothing
+            secure.Stop()
+        End Try
     End Sub
 
     <Fact>
@@ -88,6 +115,7 @@ Public Class WebBrowserTests
     Public Sub FindersByTextReturnTheMatchingElement()
         Open("page1.html")
         Assert.Equal("Hello", Browser.GetElement2("span", "msg").InnerText)
+        Assert.Equal("Next page", Browser.GetElement2("a", "Next page").InnerText)
         Assert.Equal("page2.html", Browser.GetAttributesValue2("a", "NEXT PAGE", "href"))
         Assert.Equal("Hello", Browser.GetElementInnerText2("span", "Msg"))
     End Sub

@@ -1,5 +1,5 @@
 Public Class WebBrowser
-    Dim VWebbrowser As New System.Windows.Forms.WebBrowser
+    Dim VWebbrowser As System.Windows.Forms.WebBrowser
     Public Sub New(ByRef Webbrowser As System.Windows.Forms.WebBrowser)
         VWebbrowser = Webbrowser
     End Sub

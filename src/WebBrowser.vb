@@ -150,14 +150,14 @@ Public Class WebBrowser
     ''' before the document is complete, or True as soon as it is.
     ''' </summary>
     Public Function IsLoadcomSuccess(Optional ByVal yc As Integer = 10) As Boolean
-        Dim bd As Double = Microsoft.VisualBasic.DateAndTime.Timer()
-loadburi:
+        Dim start As Double = Microsoft.VisualBasic.DateAndTime.Timer()
+CheckReadyState:
         If Me.VWebbrowser.ReadyState <> System.Windows.Forms.WebBrowserReadyState.Complete Then
             Application.DoEvents()
-            If Microsoft.VisualBasic.DateAndTime.Timer() - bd >= yc Then
+            If Microsoft.VisualBasic.DateAndTime.Timer() - start >= yc Then
                 Return False
             End If
-            GoTo loadburi
+            GoTo CheckReadyState
         End If
         Return True
     End Function

@@ -188,14 +188,14 @@ CheckReadyState:
     End Function
     Public Function GetVerificationImage(ByVal pb As PictureBox, ByVal ImageURL As String) As Boolean
         Dim ms As IO.MemoryStream
-        Dim default_image As String = Trim(ImageURL)
+        Dim url As String = Trim(ImageURL)
         Try
-            If Not default_image.ToLower.StartsWith("http://") AndAlso Not default_image.ToLower.StartsWith("https://") Then
-                default_image = "http://" & default_image
+            If Not url.ToLower.StartsWith("http://") AndAlso Not url.ToLower.StartsWith("https://") Then
+                url = "http://" & url
             End If
             Dim buf() As Byte
             Using wc As New System.Net.WebClient
-                buf = wc.DownloadData(default_image)
+                buf = wc.DownloadData(url)
             End Using
             ms = New IO.MemoryStream(buf)
             ' Image.FromStream needs its stream to stay open for the life of the image, so ms is

@@ -171,11 +171,9 @@ CheckReadyState:
             AttributesName = Attributesgl.Split("=")(0)
             AttributesValue = Attributesgl.Split("=")(1)
             If Not IsNothing(hi) AndAlso Not IsNothing(hi.GetAttribute(Attributesgl)) AndAlso Not IsNothing(hi.GetAttribute(AttributesName)) AndAlso hi.GetAttribute(AttributesName).ToLower = AttributesValue.ToLower Then
-                Dim bluelement As HtmlElement = hi
                 Dim bs As mshtml.HTMLBody = Me.VWebbrowser.Document.Body.DomElement
                 Dim rang As mshtml.IHTMLControlRange = bs.createControlRange
-                Dim controlelement As mshtml.IHTMLControlElement = Nothing
-                controlelement = bluelement.DomElement
+                Dim controlelement As mshtml.IHTMLControlElement = hi.DomElement
                 rang.add(controlelement)
                 rang.execCommand("Copy", True)
                 ' The element is copied through a control range onto the clipboard and read back.
@@ -216,11 +214,9 @@ CheckReadyState:
             If Not IsNothing(hi) Then
                 ' The first element whose HTML contains the text, with case counted, is captured.
                 If hi.OuterHtml.IndexOf(Attributesgl) > -1 Then
-                    Dim bluelement As HtmlElement = hi
                     Dim bs As mshtml.HTMLBody = Me.VWebbrowser.Document.Body.DomElement
                     Dim rang As mshtml.IHTMLControlRange = bs.createControlRange
-                    Dim controlelement As mshtml.IHTMLControlElement = Nothing
-                    controlelement = bluelement.DomElement
+                    Dim controlelement As mshtml.IHTMLControlElement = hi.DomElement
                     rang.add(controlelement)
                     rang.execCommand("Copy", True)
                     Return My.Computer.Clipboard.GetImage

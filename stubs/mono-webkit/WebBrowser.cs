@@ -2,8 +2,8 @@
 // (assembly mono-webkit, class Mono.WebKit.WebBrowser); Debian ships none. It reads a page with
 // WebClient (file: and http: addresses), parses it with HtmlAgilityPack, raises LoadStarted,
 // LoadCommited and LoadFinished, and answers by name the DOM calls that the control makes for the
-// library's jobs. A click follows the element's href. It runs no script and draws nothing: every
-// other member does nothing or returns Nothing.
+// library's members. A click follows the element's href. It runs no script and draws nothing: every
+// other member does nothing or returns null.
 using System;
 using System.Collections.Generic;
 using System.Linq;
